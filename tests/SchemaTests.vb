@@ -42,7 +42,7 @@ Public Class SchemaTests
         Assert.Equal("PK_Customer", dLoaded.Tables(1).PrimaryKeyConstraint)
         Assert.Equal("DF_Customer_Name", dLoaded.Tables(1).Columns(1).DefaultValueConstraintName)
         Assert.Equal(-1, dLoaded.Tables(1).Columns(3).FieldTypeParam1)
-        Assert.Equal(strXml, Schema.SaveSchemaXmlString(dLoaded))
+        Assert.Equal(strXml, Schema.SaveSchemaXmlString(Schema.LoadSchemaFromString(strXml)))
     End Sub
 
     <Fact>
