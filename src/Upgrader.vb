@@ -111,7 +111,7 @@ Friend Class Upgrader
         Dim strTable As String = "[" & tCurrent.TableName & "]."
         Dim blnKeyChanged As Boolean = NamesDiffer(tCurrent.PrimaryKeys, tNew.PrimaryKeys)
         For Each iIndex As Index In tCurrent.Indexes
-            Dim iNew As Index = tNew.Indexes.Find(Function(i) i.IndexName.Equals(iIndex.IndexName, StringComparison.OrdinalIgnoreCase))
+            Dim iNew As Index = FindIndex(tNew, iIndex.IndexName)
             If iNew Is Nothing OrElse IndexDiffers(iIndex, iNew) Then
                 AddScript(Sql.GenerateDropIndex(tCurrent, iIndex), "Dropped index " & strTable & "[" & iIndex.IndexName & "]")
             End If
@@ -154,7 +154,7 @@ Friend Class Upgrader
             AddScript(Sql.GenerateAddPrimaryKeyConstraint(tNew), "Added primary key of [" & tCurrent.TableName & "]")
         End If
         For Each iIndex As Index In tNew.Indexes
-            Dim iCurrent As Index = tCurrent.Indexes.Find(Function(i) i.IndexName.Equals(iIndex.IndexName, StringComparison.OrdinalIgnoreCase))
+            Dim iCurrent As Index = FindIndex(tCurrent, iIndex.IndexName)
             If iCurrent Is Nothing OrElse IndexDiffers(iCurrent, iIndex) Then
                 AddScript(Sql.GenerateAddIndex(tNew, iIndex), "Added index " & strTable & "[" & iIndex.IndexName & "]")
             End If
@@ -208,6 +208,10 @@ Friend Class Upgrader
 
     Private Shared Function FindColumn(tTable As Table, strName As String) As Column
         Return tTable.Columns.Find(Function(c) c.FieldName.Equals(strName, StringComparison.OrdinalIgnoreCase))
+    End Function
+
+    Private Shared Function FindIndex(tTable As Table, strName As String) As Index
+        Return tTable.Indexes.Find(Function(i) i.IndexName.Equals(strName, StringComparison.OrdinalIgnoreCase))
     End Function
 
     Private Shared Function FindForeignKey(tTable As Table, strName As String) As ForeignKey
