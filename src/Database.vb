@@ -36,7 +36,8 @@ Public Class Database
     ''' </summary>
     Friend Shared Sub SaveNames(xeParent As XmlElement, strElement As String, lstNames As List(Of String))
         For Each strName As String In lstNames
-            xeParent.AppendChild(xeParent.OwnerDocument.CreateElement(strElement)).Attributes.Append(xeParent.OwnerDocument.CreateAttribute("Name")).Value = strName
+            Dim xeName As XmlElement = xeParent.AppendChild(xeParent.OwnerDocument.CreateElement(strElement))
+            xeName.SetAttribute("Name", strName)
         Next
     End Sub
 
