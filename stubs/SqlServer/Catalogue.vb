@@ -10,6 +10,11 @@ Public Class Catalogue
     Private intNextName As Integer = &H1A2B3C00
     Private lstTokens As List(Of String)
     Private intPos As Integer
+    ''' <summary>
+    ''' The included columns of each index, which the library's Index does not hold; a rollback
+    ''' forgets them.
+    ''' </summary>
+    Private dictIncluded As New Dictionary(Of Index, List(Of String))
 
     ''' <summary>
     ''' Runs a batch or an sp_executesql statement. Returns the rows of a catalogue query, or
@@ -54,6 +59,7 @@ Public Class Catalogue
             Expect("ON")
             tTable = FindTable(NextName())
             iIndex.Columns = Columns(tTable, NameList())
+            If Accept("INCLUDE") Then dictIncluded(iIndex) = Columns(tTable, NameList())
             If Accept("ON") Then NextToken()
             If tTable.Indexes.Exists(Function(i) Same(i.IndexName, iIndex.IndexName)) Then Throw New ServerError(1913, "The operation failed because an index or statistics with name '" & iIndex.IndexName & "' already exists on table '" & tTable.TableName & "'.")
             tTable.Indexes.Add(iIndex)
@@ -373,9 +379,13 @@ Public Class Catalogue
                 Dim aintPrecisionScale As Integer() = PrecisionScale(cColumn)
                 rsResult.Rows.Add({cColumn.FieldName, aintPrecisionScale(0), aintPrecisionScale(1), Size(cColumn), cColumn.IsNullable, cColumn.IsIdentity, cColumn.FieldType, cColumn.DefaultValue, cColumn.DefaultValueConstraintName})
             Next
-        ElseIf strSql.Contains("constraint_column_usage") Then
+        ElseIf strSql.Contains("_column_usage") Then
+            ' The key's order comes only from ORDINAL_POSITION, which constraint_column_usage
+            ' lacks: unordered, the rows come in column order.
             rsResult = New ResultSet("COLUMN_NAME", "s")
-            For Each strName As String In If(tTable?.PrimaryKeys, New List(Of String))
+            Dim lstKey As List(Of String) = If(tTable?.PrimaryKeys, New List(Of String))
+            If Not strSql.Contains("[ORDINAL_POSITION]") Then lstKey = lstKey.OrderBy(Function(s) tTable.Columns.FindIndex(Function(c) c.FieldName = s)).ToList
+            For Each strName As String In lstKey
                 rsResult.Rows.Add({strName})
             Next
         ElseIf strSql.Contains("table_constraints") Then
@@ -384,7 +394,14 @@ Public Class Catalogue
         ElseIf strSql.Contains("sys.index_columns") Then
             rsResult = New ResultSet("name", "s")
             Dim iIndex As Index = tTable?.Indexes.ElementAtOrDefault(CInt(dictParams("@IndexID")) - 2)
-            For Each strName As String In If(iIndex?.Columns, New List(Of String))
+            Dim lstRows As New List(Of String)
+            If iIndex IsNot Nothing Then
+                ' Included columns have key_ordinal 0, so they sort first unless the query leaves
+                ' them out.
+                If dictIncluded.ContainsKey(iIndex) AndAlso Not strSql.Contains("[is_included_column] = 0") Then lstRows.AddRange(dictIncluded(iIndex))
+                lstRows.AddRange(iIndex.Columns)
+            End If
+            For Each strName As String In lstRows
                 rsResult.Rows.Add({strName})
             Next
         ElseIf strSql.Contains("i.is_unique") Then
