@@ -454,6 +454,8 @@ Public MustInherit Class Schema
     Private Shared Function BuildColumn(drColumn As DataRow) As Column
         Dim cColumn As New Column
         Dim strDefault As String
+        Dim intDepth As Integer
+        Dim blnQuoted As Boolean
         cColumn.FieldName = CType(drColumn("name"), String)
         ' The data type decides which of precision, scale or size is read into the two type
         ' parameters. Types with no parameters leave both as Nothing.
@@ -485,8 +487,18 @@ Public MustInherit Class Schema
         If drColumn.IsNull("default") = False Then
             strDefault = CType(drColumn("default"), String)
             ' SQL Server wraps default definitions in brackets, often twice. Matching outer pairs
-            ' are stripped, so "((0))" is stored as "0" and "('abc')" as "'abc'".
+            ' are stripped, so "((0))" is stored as "0" and "('abc')" as "'abc'". A first bracket that
+            ' closes before the end, outside quotes, is not an outer pair, so "((1)+(2))" is stored
+            ' as "(1)+(2)".
             Do While strDefault.StartsWith("(") AndAlso strDefault.EndsWith(")")
+                intDepth = 0
+                blnQuoted = False
+                For intPos As Integer = 0 To strDefault.Length - 2
+                    If strDefault(intPos) = "'"c Then blnQuoted = Not blnQuoted
+                    If Not blnQuoted AndAlso strDefault(intPos) = "("c Then intDepth += 1
+                    If Not blnQuoted AndAlso strDefault(intPos) = ")"c Then intDepth -= 1
+                    If intDepth = 0 Then Exit Do
+                Next
                 strDefault = strDefault.Substring(1, strDefault.Length - 2)
             Loop
             cColumn.DefaultValue = strDefault
