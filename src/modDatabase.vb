@@ -93,12 +93,13 @@ WHERE c.[object_id] = OBJECT_ID(@TableName);"
 	Friend Function GetTablePrimaryKeyColumns(ByVal scConnection As SqlClient.SqlConnection, ByVal stTransaction As SqlClient.SqlTransaction, ByVal strTableName As String) As Generic.List(Of String)
 		Dim lstColumns As New Generic.List(Of String)
 
-		' Only primary keys in the dbo schema are read.
+		' Only primary keys in the dbo schema are read, in the key's column order.
 		Dim strSql As String = _
-		"SELECT ccu.[COLUMN_NAME]
+		"SELECT kcu.[COLUMN_NAME]
 FROM information_schema.table_constraints tc
-INNER JOIN information_schema.constraint_column_usage ccu ON ccu.[CONSTRAINT_NAME] = tc.[CONSTRAINT_NAME] AND ccu.[TABLE_NAME] = tc.[TABLE_NAME] AND ccu.[TABLE_SCHEMA] = tc.[TABLE_SCHEMA]
-WHERE tc.[CONSTRAINT_TYPE] = 'PRIMARY KEY' AND tc.[TABLE_SCHEMA] = 'dbo' AND tc.[TABLE_NAME] = @TableName;"
+INNER JOIN information_schema.key_column_usage kcu ON kcu.[CONSTRAINT_NAME] = tc.[CONSTRAINT_NAME] AND kcu.[TABLE_NAME] = tc.[TABLE_NAME] AND kcu.[TABLE_SCHEMA] = tc.[TABLE_SCHEMA]
+WHERE tc.[CONSTRAINT_TYPE] = 'PRIMARY KEY' AND tc.[TABLE_SCHEMA] = 'dbo' AND tc.[TABLE_NAME] = @TableName
+ORDER BY kcu.[ORDINAL_POSITION];"
 
 		Using scmCommand As New SqlClient.SqlCommand(strSql, scConnection, stTransaction)
 			scmCommand.CommandTimeout = BUILD_COMMAND_TIMEOUT
@@ -195,7 +196,7 @@ ORDER BY i.[index_id]"
 		Dim lstColumns As New Generic.List(Of String)
 
 		' Rows follow key_ordinal, which keeps the key column order of the index; included
-		' columns have key_ordinal 0 and sort first.
+		' columns are not key columns and are left out.
 		Dim strSql As String = _
 		"SELECT c.[name]
 FROM sys.columns c
@@ -203,6 +204,7 @@ INNER JOIN sys.index_columns ic ON ic.[column_id] = c.[column_id]
 WHERE c.[object_id] = @TableID
 AND ic.[object_id] = @TableID
 AND ic.[index_id] = @IndexID
+AND ic.[is_included_column] = 0
 ORDER BY ic.[key_ordinal]"
 
 		Using scmCommand As New SqlClient.SqlCommand(strSql, scConnection, stTransaction)

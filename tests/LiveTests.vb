@@ -48,6 +48,12 @@ Public Class LiveTests
             Assert.Equal({"Region"}, dLive.Tables.ConvertAll(Function(t) t.TableName))
             dLive = Schema.GetDatabaseSchema(scConnection, Nothing, New List(Of String) From {"Customer", "Missing"})
             Assert.Equal(TableXml(tCustomer), TableXml(dLive.Tables.Single))
+
+            ' A key out of column order, a default of two bracketed terms and an index with an
+            ' included column come back as they were made.
+            Dim tLine As Table = Schema.LoadSchemaFromString(LineXml).Tables(0)
+            Run(scConnection, Nothing, {Sql.GenerateAddTable(tLine), "CREATE NONCLUSTERED INDEX [IX_Line_Order] ON [Line] ([OrderId] ASC) INCLUDE ([Total]);"})
+            Assert.Equal(TableXml(tLine), TableXml(Schema.GetDatabaseSchema(scConnection, Nothing, {"Line"}).Tables.Single))
         End Using
     End Sub
 

@@ -24,6 +24,17 @@ Module TestData
   </Table>
 </Database>"
 
+    Public Const LineXml As String =
+"<Database>
+  <Table Name=""Line"">
+    <Column Name=""OrderId"" Type=""int"" Nullable=""false"" />
+    <Column Name=""LineNo"" Type=""int"" Nullable=""false"" />
+    <Column Name=""Total"" Type=""int"" Nullable=""true"" Default=""(1)+(2)"" />
+    <PrimaryKey><Column Name=""LineNo"" /><Column Name=""OrderId"" /></PrimaryKey>
+    <Index Name=""IX_Line_Order"" Unique=""false""><Column Name=""OrderId"" /></Index>
+  </Table>
+</Database>"
+
     Public Function Sample() As Database
         Return Schema.LoadSchemaFromString(SampleXml)
     End Function
