@@ -44,9 +44,9 @@ Friend Module modDatabase
 	Friend Function GetListOfTables(ByVal scConnection As SqlClient.SqlConnection, ByVal stTransaction As SqlClient.SqlTransaction) As Generic.List(Of String)
 		Dim lstTables As New Generic.List(Of String)
 
-		' Only user tables (xtype 'U') are listed, by bare name without schema, sorted by
-		' name.
-		Dim strSql As String = "SELECT [name] FROM [sysobjects] WHERE [xtype]='U' ORDER BY [name]"
+		' Only user tables (xtype 'U') are listed, by bare name without schema, each name once
+		' however many schemas hold it, sorted by name.
+		Dim strSql As String = "SELECT DISTINCT [name] FROM [sysobjects] WHERE [xtype]='U' ORDER BY [name]"
 
 		Using scmCommand As New SqlClient.SqlCommand(strSql, scConnection, stTransaction)
 			scmCommand.CommandTimeout = BUILD_COMMAND_TIMEOUT
@@ -71,7 +71,7 @@ Friend Module modDatabase
 		Dim strSql As String = _
 		"SELECT c.[name], c.[precision], c.[scale], isc.[CHARACTER_MAXIMUM_LENGTH] AS size, c.[is_nullable], c.[is_identity], isc.[DATA_TYPE] AS datatype, isc.[COLUMN_DEFAULT] AS [default], dc.[name] AS [default_constraint]
 FROM sys.columns c
-INNER JOIN INFORMATION_SCHEMA.COLUMNS isc ON isc.[TABLE_NAME] = @TableName AND isc.[COLUMN_NAME] = c.[name]
+INNER JOIN INFORMATION_SCHEMA.COLUMNS isc ON isc.[TABLE_NAME] = @TableName AND isc.[TABLE_SCHEMA] = OBJECT_SCHEMA_NAME(c.[object_id]) AND isc.[COLUMN_NAME] = c.[name]
 LEFT JOIN sys.indexes i ON i.[object_id] = c.[object_id] AND i.[index_id] = c.[column_id]
 LEFT JOIN sys.default_constraints dc ON dc.[object_id] = c.[default_object_id]
 WHERE c.[object_id] = OBJECT_ID(@TableName);"
@@ -151,8 +151,8 @@ WHERE [CONSTRAINT_TYPE] = 'PRIMARY KEY' AND [TABLE_SCHEMA] = 'dbo' AND [TABLE_NA
 		Dim lstIndexes As New Generic.List(Of IndexDesc)
 
 		' Only nonclustered indexes (type 2) that are not the primary key are listed, so heaps
-		' and clustered indexes are excluded. The table is matched by name alone, in any
-		' schema.
+		' and clustered indexes are excluded. The table is the one OBJECT_ID finds for the name,
+		' as in GetTableColumns.
 		Dim strSql As String = _
 		"SELECT t.[object_id], i.[index_id], i.[name], i.is_unique
 FROM sys.objects t
@@ -162,7 +162,7 @@ AND i.[index_id] > 0
 AND i.[is_primary_key] = 0
 AND t.[type] = 'U'
 AND i.[type] = 2
-AND t.[name] = @TableName
+AND t.[object_id] = OBJECT_ID(@TableName)
 ORDER BY i.[index_id]"
 
 		Using scmCommand As New SqlClient.SqlCommand(strSql, scConnection, stTransaction)
@@ -242,7 +242,7 @@ FROM [sys].[foreign_keys] fk
 LEFT JOIN [sys].[foreign_key_columns] fkc ON fkc.[constraint_object_id] = fk.[object_id]
 WHERE fk.[type] = 'F'
 AND fk.[is_disabled] = 0
-AND OBJECT_NAME(fk.parent_object_id) = @Table
+AND fk.[parent_object_id] = OBJECT_ID(@Table)
 ORDER BY fk.[object_id]"
 
 		Using scmCommand As New SqlClient.SqlCommand(strSql, scConnection, stTransaction)
